@@ -177,9 +177,9 @@ Public Class SmartTrak
         AddHandler WriteLogs, AddressOf WriteLog
         AddHandler ResyncHandler, AddressOf Sync
         AddHandler ClearVariables, AddressOf ClearVariable
-        ' ComName is not set here, and OpenCom checks ComName, so set ComportName before opening.
+        ' OpenCom opens ComName.
         If ComPortName <> "" Then
-            Com.PortName = ComPortName
+            ComName = ComPortName
         End If
 
         If _ExtTimer Then
@@ -629,17 +629,15 @@ Public Class SmartTrak
     '---------------------------------------------------------------------------------------------------------------------------------------------------
     Private Sub ComSettings()
         ' The port runs at 9600 baud, 8 data bits, no parity, one stop bit and no handshake.
-        Com.Encoding = System.Text.Encoding.Default
+        ' Code page 1252, the one in which CRC100 makes the CRC characters with Chr and Asc.
+        Com.Encoding = System.Text.Encoding.GetEncoding(1252)
         Com.BaudRate = 9600
         Com.DataBits = 8
-        Com.DiscardNull = False
         Com.DtrEnable = False
         Com.Handshake = Handshake.None
         Com.Parity = Parity.None
-        Com.ParityReplace = 63
         Com.ReadBufferSize = 4096
         Com.ReadTimeout = -1
-        Com.ReceivedBytesThreshold = 1
         Com.RtsEnable = False
         Com.StopBits = StopBits.One
         Com.WriteBufferSize = 2048
@@ -686,7 +684,7 @@ Public Class SmartTrak
         End Get
 
         Set(value As String)
-            ' Names are compared in upper case against GetPortNames.
+            ' Names are compared in upper case against GetPortNames, which keeps the system's spelling.
             value = UCase(value)
             If Com.IsOpen = False Then
                 ' A closed port takes the name only if the system lists it. Otherwise the name is
@@ -698,7 +696,7 @@ Public Class SmartTrak
                 End If
 
             Else
-                If Com.PortName = value Then Exit Property
+                If UCase(Com.PortName) = value Then Exit Property
                 ' Renaming an open port closes it and reopens it under the new name. Reopening
                 ' clears all cached values and starts a new sync. If the new name is not listed,
                 ' OpenCom leaves the port closed.
@@ -905,7 +903,7 @@ Public Class SmartTrak
                             SyncTimer.Interval = 500
                             SyncCounter += 1
                             If SyncTable(9) = False Then
-                                Send("?Gasf" & (GasIndex - 1).ToString)
+                                Send("?Gasf" & (selectedgasindex - 1).ToString)
                                 FullSync = False
                                 ' Slot 5 is cleared while the full scale is pending, so the Ttda
                                 ' step waits for an Flsd reply received after it.
@@ -1027,7 +1025,7 @@ Public Class SmartTrak
         Dim Counter As Integer
         _Comport = ""
         For Counter = 0 To (_SystemPorts.Length - 1)
-            If Comport = _SystemPorts(Counter) Then _Comport = Comport
+            If UCase(Comport) = UCase(_SystemPorts(Counter)) Then _Comport = _SystemPorts(Counter)
         Next
         If _Comport = "" Then Message = "Invalid comport selected: " & Comport
         Return _Comport
@@ -1215,7 +1213,8 @@ Public Class SmartTrak
             ReaderBusy = False
             Exit Sub
         End If
-        ReceivedData = ReceivedData & Com.ReadExisting
+        ' Mono's ReadExisting blocks while nothing waits, so it is called only when bytes wait.
+        If InBuffer > 0 Then ReceivedData = ReceivedData & Com.ReadExisting
 
         ' Only complete frames are parsed. Without a carriage return the text stays in
         ' ReceivedData and is joined with the next read.
