@@ -1,0 +1,43 @@
+' Example: opens a SmartTrak, waits for its sync, prints what it is, sets a setpoint and watches the flow.
+' Usage: mono Example.exe [port [setpoint]]; without a port, a dialog offers the system's ports.
+Module Example
+    Sub Main(args As String())
+        Dim device As New SmartTrak.SmartTrak()
+        If args.Length > 0 Then device.ComportName = args(0) Else device.SelectComPort()
+        Dim setPoint = If(args.Length > 1, Val(args(1)), 10)
+        Dim synced = False
+        AddHandler device.SyncCompleted, Sub(index) synced = True
+
+        device.OpenCom()
+        Console.WriteLine(device.Messages)
+        ' The library works on Windows Forms timers, so this thread handles its messages while it waits.
+        Dim deadline = Date.Now.AddSeconds(30)
+        Do Until synced OrElse Date.Now > deadline
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+        If Not synced Then
+            Console.WriteLine("No sync with a device on " & device.ComportName)
+            Environment.Exit(1)
+        End If
+
+        Console.WriteLine("Device:           " & device.DeviceName & " " & device.Device)
+        Console.WriteLine("Serial number:    " & device.SerialNumber)
+        Console.WriteLine("Firmware:         " & device.Firmware)
+        Console.WriteLine("Calibration date: " & device.CalibrationDate)
+        Console.WriteLine("Gas:              " & device.GasTable())
+        Console.WriteLine("Full scale:       factory " & device.FactoryFullScale & ", user " & device.UserFullScale)
+
+        device.SetPoint = setPoint
+        Console.WriteLine("Setpoint:         " & setPoint)
+        For i = 1 To 5
+            Dim until = Date.Now.AddMilliseconds(500)
+            Do While Date.Now < until
+                Application.DoEvents()
+                Thread.Sleep(10)
+            Loop
+            Console.WriteLine("Flow:             " & device.Flow)
+        Next
+        device.CloseCom()
+    End Sub
+End Module
