@@ -6,7 +6,7 @@ Public Class LinkTests
             standIn.WithSynced(Sub(device)
                                    Dim completions = 0
                                    AddHandler device.SyncCompleted, Sub(index) completions += 1
-                                   standIn.Say("quiet 3000")
+                                   standIn.Say("quiet 4000")
                                    Assert.True(StandIn.Pump(Function() Not device.Synced))
                                    Assert.Equal(-1, device.Flow)
                                    Assert.Equal("", device.SerialNumber)
@@ -26,12 +26,12 @@ Public Class LinkTests
                                    device.ResyncTimeOut = -5
                                    Assert.Equal("Invalid value for ReSyncTimeout", device.Messages)
                                    Assert.Equal(2000, device.ResyncTimeOut)
-                                   device.ResyncTimeOut = 1000
+                                   device.ResyncTimeOut = 500
                                    device.ResyncTimeOut = 0
-                                   Assert.Equal(1000, device.ResyncTimeOut)
+                                   Assert.Equal(500, device.ResyncTimeOut)
                                    Assert.True(StandIn.Pump(Function() device.Flow = 10))
-                                   ' Silent for less than the default 2000 ms, more than the 1000 ms set.
-                                   standIn.Say("quiet 1600")
+                                   ' Silent for less than the default 2000 ms, more than the 500 ms set.
+                                   standIn.Say("quiet 1500")
                                    Assert.True(StandIn.Pump(Function() device.Flow = -1))
                                    Assert.True(device.Synced)
                                    Assert.True(StandIn.Pump(Function() device.Flow = 10))
