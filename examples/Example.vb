@@ -10,13 +10,7 @@ Module Example
 
         device.OpenCom()
         Console.WriteLine(device.Messages)
-        ' The library works on Windows Forms timers, so this thread handles its messages while it waits.
-        Dim deadline = Date.Now.AddSeconds(30)
-        Do Until synced OrElse Date.Now > deadline
-            Application.DoEvents()
-            Thread.Sleep(10)
-        Loop
-        If Not synced Then
+        If Not Pump(30, Function() synced) Then
             Console.WriteLine("No sync with a device on " & device.ComportName)
             Environment.Exit(1)
         End If
@@ -31,13 +25,21 @@ Module Example
         device.SetPoint = setPoint
         Console.WriteLine("Setpoint:         " & setPoint)
         For i = 1 To 5
-            Dim until = Date.Now.AddMilliseconds(500)
-            Do While Date.Now < until
-                Application.DoEvents()
-                Thread.Sleep(10)
-            Loop
+            Pump(0.5)
             Console.WriteLine("Flow:             " & device.Flow)
         Next
         device.CloseCom()
     End Sub
+
+    ' The library works on Windows Forms timers, so this thread handles its messages while it waits:
+    ' until done() holds (True), or for the given seconds (False).
+    Private Function Pump(seconds As Double, Optional done As Func(Of Boolean) = Nothing) As Boolean
+        Dim deadline = Date.Now.AddSeconds(seconds)
+        Do Until done IsNot Nothing AndAlso done()
+            If Date.Now > deadline Then Return False
+            Application.DoEvents()
+            Thread.Sleep(10)
+        Loop
+        Return True
+    End Function
 End Module
