@@ -502,7 +502,7 @@ Public Class SmartTrak
             ' A user full scale above the factory full scale is refused without a message.
             If value > FFS Then Exit Property
             If FFS < 0 Then Exit Property
-            Send("!Fscl" & value.ToString)
+            Send("!Fscl" & value.ToString(Globalization.CultureInfo.InvariantCulture))
             ' The cache is updated at once, without waiting for an Fscl reply.
             UFS = value
         End Set
@@ -1091,6 +1091,7 @@ Public Class SmartTrak
         Else
             comsel.Close()
         End If
+        comsel.Dispose()
     End Sub
 
     ' _TimerTick event handled by ReadOutTimer.Tick
@@ -1216,13 +1217,13 @@ Public Class SmartTrak
         ' Mono's ReadExisting blocks while nothing waits, so it is called only when bytes wait.
         If InBuffer > 0 Then ReceivedData = ReceivedData & Com.ReadExisting
 
-        ' Only complete frames are parsed. Without a carriage return the text stays in
+        ' Only complete frames are parsed. The text after the last carriage return stays in
         ' ReceivedData and is joined with the next read.
         If ReceivedData.Contains(vbCr) Then
             SplitReceived = ReceivedData.Split(Chr(13))
-            ReceivedData = ReceivedData.Remove(ReceivedData.LastIndexOf(Chr(13)))
+            ReceivedData = ReceivedData.Substring(ReceivedData.LastIndexOf(Chr(13)) + 1)
             Dim ItLim As Integer
-            ItLim = SplitReceived.Length - 1
+            ItLim = SplitReceived.Length - 2
             ' At most eleven frames are handled per tick. Frames beyond those in this read are not
             ' processed.
             If ItLim > 10 Then ItLim = 10
@@ -1249,7 +1250,6 @@ Public Class SmartTrak
                     End If
                 End If
             Next
-            ReceivedData = ""
         End If
         ReaderBusy = False
     End Sub
@@ -1300,7 +1300,7 @@ Public Class SmartTrak
                 SyncTable(5) = True
 
             Case "Sinv"
-                ActualSetPoint = Command.Substring(4, Len(Command) - 4)
+                ActualSetPoint = Val(Command.Substring(4, Len(Command) - 4))
                 SyncTable(6) = True
 
             Case "Fscl"

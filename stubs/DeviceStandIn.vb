@@ -120,15 +120,17 @@ Module DeviceStandIn
         Outgoing.Add(body.Concat(Crc(body, body.Length)).Concat({CByte(13)}).ToArray())
     End Sub
 
-    ' Writes each frame whole, then waits as long as it takes on a 9600 baud line. Bytes that nobody
-    ' reads are lost, as on a line whose port is closed.
+    ' Writes each frame a byte at a time, about a millisecond apart as on a 9600 baud line, so a
+    ' reader may find part of a frame. Bytes that nobody reads are lost, as on a line whose port is closed.
     Private Sub WriteFrames()
         For Each frame In Outgoing.GetConsumingEnumerable()
             If Quiet() Then Continue For
             Dim waiting As Integer
             If ioctl(Slave, FIONREAD, waiting) = 0 AndAlso waiting > 2048 Then tcflush(Slave, 0)
-            write(Master, frame, New IntPtr(frame.Length))
-            Thread.Sleep(frame.Length * 10 * 1000 \ 9600 + 1)
+            For Each piece In frame
+                write(Master, {piece}, New IntPtr(1))
+                Thread.Sleep(1)
+            Next
         Next
     End Sub
 

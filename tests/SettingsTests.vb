@@ -30,15 +30,18 @@ Public Class SettingsTests
     Public Sub SettingsReachTheDeviceAndReadBack()
         Using standIn As New StandIn("/dev/ttyUSB0", "--gas", "1")
             standIn.WithSynced(Sub(device)
+                                   ' Send drops a frame still queued, so each setting waits for the one before it.
                                    device.SetPointSource = SmartTrak.SmartTrak.SetPointSources.mA_4_to_20
+                                   Assert.True(StandIn.Pump(Function() device.SetPointSource = SmartTrak.SmartTrak.SetPointSources.mA_4_to_20))
                                    device.AnalogOutputType = SmartTrak.SmartTrak.AnalogOutputTypes.Volts_0_To_5_or_0_To_20_mA
+                                   Assert.True(StandIn.Pump(Function() standIn.Printed("got !Outi4")))
                                    device.FlowUnit = SmartTrak.SmartTrak.FlowUnits.kg_H
+                                   Assert.True(StandIn.Pump(Function() standIn.Printed("got !Unti27")))
                                    device.GasIndex = 9
-                                   Assert.True(StandIn.Pump(Function() device.SetPointSource = SmartTrak.SmartTrak.SetPointSources.mA_4_to_20 AndAlso device.GasIndex = 9))
+                                   Assert.True(StandIn.Pump(Function() device.GasIndex = 9))
                                    Assert.Equal(SmartTrak.SmartTrak.AnalogOutputTypes.Volts_0_To_5_or_0_To_20_mA, device.AnalogOutputType)
                                    Assert.Equal(SmartTrak.SmartTrak.FlowUnits.kg_H, device.FlowUnit)
                                    Assert.Equal("N2O", device.GasTable())
-                                   Assert.True(standIn.Printed("got !Outi4") AndAlso standIn.Printed("got !Unti27"))
                                    device.GasIndex = 12
                                    StandIn.Pump(Function() False, 0.5)
                                    Assert.Equal(9, device.GasIndex)
@@ -52,17 +55,24 @@ Public Class SettingsTests
         Using standIn As New StandIn("/dev/ttyUSB0", "--gas", "1", "--fullscale", "80")
             standIn.WithSynced(Sub(device)
                                    Assert.Equal(100, device.FactoryFullScale)
-                                   device.UserFullScale = 60
-                                   Assert.True(StandIn.Pump(Function() standIn.Printed("got !Fscl60")))
+                                   ' A decimal comma culture still sends a dot.
+                                   Dim culture = Thread.CurrentThread.CurrentCulture
+                                   Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                                   Try
+                                       device.UserFullScale = 60.5
+                                   Finally
+                                       Thread.CurrentThread.CurrentCulture = culture
+                                   End Try
+                                   Assert.True(StandIn.Pump(Function() standIn.Printed("got !Fscl60.5")))
                                    device.UserFullScale = 150
-                                   Assert.Equal(60, device.UserFullScale)
+                                   Assert.Equal(60.5, device.UserFullScale)
                                    device.FactoryFullScale = 5
                                    Assert.Equal("Factory Functions Not Availible", device.Messages)
                                    device.GasTable(1) = "Xe"
                                    Assert.Equal("Factory Functions Not Availible", device.Messages)
                                    StandIn.Pump(Function() False, 0.5)
                                    Assert.False(standIn.Printed("got !Fscl150"))
-                                   Assert.Equal(60, device.UserFullScale)
+                                   Assert.Equal(60.5, device.UserFullScale)
                                    Assert.Equal(100, device.FactoryFullScale)
                                    Assert.Equal("N2", device.GasTable(1))
                                End Sub)
@@ -76,7 +86,7 @@ Public Class SettingsTests
                                    device.Password = "42"
                                    Assert.Equal("Password changed", device.Messages)
                                    Assert.True(StandIn.Pump(Function() device.Password = "42"))
-                                   Assert.True(standIn.Printed("got Xwrd0042"))
+                                   Assert.True(StandIn.Pump(Function() standIn.Printed("got Xwrd0042")))
                                    device.Password = "0042"
                                    Assert.Equal("Failed to change password, invalid combination", device.Messages)
                                    device.Password = "12345"
