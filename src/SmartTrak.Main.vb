@@ -7,7 +7,7 @@ Public Class SmartTrak
     'Interface Variables and Enumerations
     '---------------------------------------------------------------------------------------------------------------------------------------------------
     Private Vers As String = "SmartTrak Communication Version 1.1.0.0"
-    Private Buildt As Integer = "64"
+    Private Build As Integer = 64
     Private Descr As String = "Dynamic Link Layer for SmartTrak2 100 Series Communication and Control"
 
     Private ErrorCounter As Integer
@@ -199,7 +199,7 @@ Public Class SmartTrak
     Public ReadOnly Property Version(Optional ByVal ShowBuild As Boolean = False) As String
         Get
             ' ShowBuild returns only the build number.
-            If ShowBuild Then Return Buildt.ToString
+            If ShowBuild Then Return Build.ToString
             Return Vers
         End Get
     End Property
@@ -714,7 +714,6 @@ Public Class SmartTrak
             Dim _SystemPorts As String() = SerialPort.GetPortNames
             ' With no ports this returns Nothing rather than an empty table.
             If _SystemPorts.Length >= 1 Then
-                Dim l As Integer = 0
                 Dim counter As Integer
                 ' Columns are removed and added again so a table from an earlier call is rebuilt
                 ' from scratch.
@@ -723,8 +722,7 @@ Public Class SmartTrak
                 If Prtn.Columns.Contains("SortName") Then Prtn.Columns.Remove("SortName")
                 Prtn.Columns.Add("Name")
                 Prtn.Columns.Add("SortName")
-                counter = 0
-                For counter = l To (_SystemPorts.Length - 1)
+                For counter = 0 To (_SystemPorts.Length - 1)
                     prtnRow = Prtn.NewRow()
                     ' The number after the three-letter prefix is padded to three digits so the
                     ' sort is numeric. COM2 becomes COM002 and COM10 becomes COM010, which puts
@@ -1070,7 +1068,6 @@ Public Class SmartTrak
         ' the high byte.
         If (CRC And 255) = 13 Then CRC = CRC + 1
         If (CRC And 255) = 0 Then CRC = CRC + 1
-        CRCText = Hex(CRC)
         CRCFF = Fix(CRC / 256)
         ' The high byte comes first, then the low byte, as two characters. For 3649 that is
         ' Chr(14) followed by Chr(65).
@@ -1135,7 +1132,6 @@ Public Class SmartTrak
                 Message = "Communication interrupted on: " & ComportName & " Auto Resync Started"
                 RaiseEvent ResyncHandler()
             ElseIf ReSyncAuto = 3 Then
-                res = Nothing
                 ' The timer is held off while the modal box is shown, because the message box
                 ' keeps processing timer messages and ticks would otherwise run underneath it.
                 ReadOutTimer.Enabled = False
@@ -1369,7 +1365,7 @@ Public Class SmartTrak
                     DeviceType = "Meter"
                 Else
                     DeviceFamily = 2
-                    DeviceType = Command.Substring(4, Len(Command) - 4)
+                    DeviceType = TypeCode
                 End If
                 SyncTable(26) = True
 
