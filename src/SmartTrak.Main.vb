@@ -102,7 +102,7 @@ Public Class SmartTrak
     'Device Variables
     '---------------------------------------------------------------------------------------------------------------------------------------------------
     Private MeIndex As Integer
-    Private ReSyncAuto As Integer = 1
+    Private ReSyncAuto As Integer = ReSyncOptions.Auto
     Private ReSyncTimeOutTime As Double = 2000
     Private CalDate As String
     Private ActualFlow As Double
@@ -1118,7 +1118,7 @@ Public Class SmartTrak
             TellerExceeded = True
             ' Cached values are wiped only when streaming was on and auto resync is chosen. Wiping
             ' also makes Synced False until the resync finishes.
-            If StreamingMode = StreamModes.Stream_ON And ReSyncAuto = 1 Then
+            If StreamingMode = StreamModes.Stream_ON And ReSyncAuto = ReSyncOptions.Auto Then
                 RaiseEvent ClearVariables()
             End If
         End If
@@ -1126,12 +1126,11 @@ Public Class SmartTrak
         If ErrorCounter * ReadOutTimer.Interval < ReSyncTimeOutTime And TellerExceeded Then
             TellerExceeded = False
             ErrorCounter = 0
-            ' ReSyncAuto values follow ReSyncOptions: 1 is Auto and 3 is Notify. None (2) only
-            ' clears the flag.
+            ' ReSyncAuto holds a ReSyncOptions value. None only clears the flag.
             If ReSyncAuto = ReSyncOptions.Auto Then
                 Message = "Communication interrupted on: " & ComportName & " Auto Resync Started"
                 RaiseEvent ResyncHandler()
-            ElseIf ReSyncAuto = 3 Then
+            ElseIf ReSyncAuto = ReSyncOptions.Notify Then
                 ' The timer is held off while the modal box is shown, because the message box
                 ' keeps processing timer messages and ticks would otherwise run underneath it.
                 ReadOutTimer.Enabled = False
@@ -1273,9 +1272,9 @@ Public Class SmartTrak
             Case "Flow"
                 ActualFlow = Val(Command.Substring(4, Len(Command) - 4))
                 SyncTable(3) = True
-                ' While streaming (StrMode 1), each Flow reply requests the bridge readout with
-                ' !Ttda.
-                If StrMode = 1 Then
+                ' While streaming (StrMode Stream_ON), each Flow reply requests the bridge readout
+                ' with !Ttda.
+                If StrMode = StreamModes.Stream_ON Then
                     Send("!Ttda")
                     Message = "Advanced streammode activated"
                 End If
@@ -1287,7 +1286,7 @@ Public Class SmartTrak
 
             Case "Flsd"
                 DeviceFamily = 2
-                StrMode = 1
+                StrMode = StreamModes.Stream_ON
                 ' Flsd carries flow and setpoint separated by a comma, and both fields must be
                 ' present.
                 Data = Command.Substring(4, Len(Command) - 4).Split(",")
@@ -1349,8 +1348,8 @@ Public Class SmartTrak
 
             Case "Strm"
                 ' Only Off and Echo change StrMode. Any other Strm value leaves it as it was.
-                If Command.Substring(4, Len(Command) - 4) = "Off" Then StrMode = 2
-                If Command.Substring(4, Len(Command) - 4) = "Echo" Then StrMode = 3
+                If Command.Substring(4, Len(Command) - 4) = "Off" Then StrMode = StreamModes.Stream_OFF
+                If Command.Substring(4, Len(Command) - 4) = "Echo" Then StrMode = StreamModes.Stream_Echo
                 SyncTable(25) = True
 
             Case "Type"
